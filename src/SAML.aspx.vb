@@ -130,7 +130,7 @@ Public Class logins_saml_aspx
     End Property
 
     <System.Diagnostics.DebuggerNonUserCode()>
-    Private Function __BuildControl__control3() As System.Web.UI.HtmlControls.HtmlTitle
+    Private Function __BuildControlTitle() As System.Web.UI.HtmlControls.HtmlTitle
         Dim title As System.Web.UI.HtmlControls.HtmlTitle = New System.Web.UI.HtmlControls.HtmlTitle()
         Return title
     End Function
@@ -139,9 +139,9 @@ Public Class logins_saml_aspx
     ''' Builds the head element with an empty title as its only child.
     ''' </summary>
     <System.Diagnostics.DebuggerNonUserCode()>
-    Private Function __BuildControl__control2() As System.Web.UI.HtmlControls.HtmlHead
+    Private Function __BuildControlHead() As System.Web.UI.HtmlControls.HtmlHead
         Dim head As System.Web.UI.HtmlControls.HtmlHead = New System.Web.UI.HtmlControls.HtmlHead("head")
-        Dim title As System.Web.UI.HtmlControls.HtmlTitle = __BuildControl__control3()
+        Dim title As System.Web.UI.HtmlControls.HtmlTitle = __BuildControlTitle()
         Dim parser As System.Web.UI.IParserAccessor = CType(head, System.Web.UI.IParserAccessor)
         parser.AddParsedSubObject(title)
         Return head
@@ -168,7 +168,7 @@ Public Class logins_saml_aspx
         Dim form As System.Web.UI.HtmlControls.HtmlForm
         Dim parser As System.Web.UI.IParserAccessor = CType(ctrl, System.Web.UI.IParserAccessor)
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf))
-        head = __BuildControl__control2()
+        head = __BuildControlHead()
         parser.AddParsedSubObject(head)
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
         form = __BuildControlform1()
