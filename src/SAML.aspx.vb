@@ -38,9 +38,7 @@ Public Class logins_saml_aspx
 
     Public Sub InitiateSAMLAuthentication()
 
-        Dim lcCertificate As String = SystemSettings.SAMLCertificate
-        lcCertificate = lcCertificate.Replace("-", "").Replace("BEGIN CERTIFICATE", "").Replace("END CERTIFICATE", "")
-        SystemSettings.SAMLCertificate = lcCertificate
+        SystemSettings.SAMLCertificate = SystemSettings.SAMLCertificate.Replace("-", "").Replace("BEGIN CERTIFICATE", "").Replace("END CERTIFICATE", "")
 
         ' A new configuration is built on every request and replaces whatever
         ' SAMLController.Configuration held before.
@@ -86,7 +84,7 @@ Public Class logins_saml_aspx
         ' Chooses the separator so that existing query parameters are kept. For example, a target
         ' of sso?tenant=1 gets &SAMLRequest=, while a plain sso gets ?SAMLRequest=. The encoded
         ' request is URL-encoded because Base64 may contain + and /.
-        If account.idp_sso_target_url.ToString().Contains("?") Then
+        If account.idp_sso_target_url.Contains("?") Then
             Response.Redirect(account.idp_sso_target_url & "&SAMLRequest=" & Server.UrlEncode(request.GetRequest(AuthRequest.AuthRequestFormat.Base64)))
         Else
             Response.Redirect(account.idp_sso_target_url & "?SAMLRequest=" & Server.UrlEncode(request.GetRequest(AuthRequest.AuthRequestFormat.Base64)))
@@ -131,8 +129,7 @@ Public Class logins_saml_aspx
 
     <System.Diagnostics.DebuggerNonUserCode()>
     Private Function __BuildControlTitle() As System.Web.UI.HtmlControls.HtmlTitle
-        Dim title As System.Web.UI.HtmlControls.HtmlTitle = New System.Web.UI.HtmlControls.HtmlTitle()
-        Return title
+        Return New System.Web.UI.HtmlControls.HtmlTitle()
     End Function
 
     ''' <summary>
@@ -141,9 +138,8 @@ Public Class logins_saml_aspx
     <System.Diagnostics.DebuggerNonUserCode()>
     Private Function __BuildControlHead() As System.Web.UI.HtmlControls.HtmlHead
         Dim head As System.Web.UI.HtmlControls.HtmlHead = New System.Web.UI.HtmlControls.HtmlHead("head")
-        Dim title As System.Web.UI.HtmlControls.HtmlTitle = __BuildControlTitle()
         Dim parser As System.Web.UI.IParserAccessor = CType(head, System.Web.UI.IParserAccessor)
-        parser.AddParsedSubObject(title)
+        parser.AddParsedSubObject(__BuildControlTitle())
         Return head
     End Function
 
@@ -164,15 +160,11 @@ Public Class logins_saml_aspx
     <System.Diagnostics.DebuggerNonUserCode()>
     Private Sub __BuildControlTree(ByVal ctrl As logins_saml_aspx)
         Me.InitializeCulture()
-        Dim head As System.Web.UI.HtmlControls.HtmlHead
-        Dim form As System.Web.UI.HtmlControls.HtmlForm
         Dim parser As System.Web.UI.IParserAccessor = CType(ctrl, System.Web.UI.IParserAccessor)
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf))
-        head = __BuildControlHead()
-        parser.AddParsedSubObject(head)
+        parser.AddParsedSubObject(__BuildControlHead())
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
-        form = __BuildControlform1()
-        parser.AddParsedSubObject(form)
+        parser.AddParsedSubObject(__BuildControlform1())
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "</body>" & vbCrLf))
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "</html>" & vbCrLf))
     End Sub
